@@ -584,9 +584,9 @@ Module modB1EDI_Addon
                     oRecordSet.MoveNext()
                 End While
                 ' The recordset is released on both the normal and the error path.
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(oRecordSet)
+                If System.Runtime.InteropServices.Marshal.IsComObject(oRecordSet) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oRecordSet)
             Catch exp As Exception
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(oRecordSet)
+                If System.Runtime.InteropServices.Marshal.IsComObject(oRecordSet) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oRecordSet)
                 Throw exp
             End Try
             If pEvent.BeforeAction = False Then

@@ -255,6 +255,9 @@ Namespace SAPbouiCOM
                 End If
                 pForm.Mode = BoFormMode.fm_OK_MODE
             Next
+            ' The saved document is shown: its number in field "8".
+            Dim doc As Object = CType(Company.GetDICompany(), SAPbobsCOM.Company).GetBusinessObject(CInt(pObjType))
+            If doc.GetByKey(CInt(pDocEntry)) AndAlso pForm.Items.List.Any(Function(i) i.UniqueID = "8") Then pForm.Items.Item("8").Text = doc.DocNum.ToString
         End Sub
 #End Region
 
