@@ -322,7 +322,9 @@ Namespace SAPbouiCOM
                     Case "show" : Forms.Item(a(1)).Show()
                     Case "quit"
                         RaiseEvent AppEvent(BoAppEventTypes.aet_ShutDown)
-                        Environment.Exit(0)
+                        ' The client is gone: an add-on still running is stopped, as failing.
+                        Print("[error] the add-on did not end when the client shut down")
+                        Environment.Exit(1)
                     Case Else : Print("[error] unknown action: " & CurrentAction)
                 End Select
             Catch ex As Exception
