@@ -180,12 +180,6 @@ Namespace SAPbobsCOM
             End Get
         End Property
 
-        Public ReadOnly Property RecordCount As Integer
-            Get
-                Return Rows.Count
-            End Get
-        End Property
-
         Public Sub MoveNext()
             Position += 1
         End Sub
@@ -220,12 +214,6 @@ Namespace SAPbobsCOM
             If Row Is Nothing Then Throw New COMException("Recordset is at end of file")
             Return New Field(Names(i), Row(i))
         End Function
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return Names.Length
-            End Get
-        End Property
 
     End Class
 

@@ -531,12 +531,6 @@ Namespace SAPbouiCOM
             Return form
         End Function
 
-        Public ReadOnly Property Count As Integer
-            Get
-                Return List.Count
-            End Get
-        End Property
-
         ''' <summary>The visible form selected last; the main menu form stays open under the others.</summary>
         Public ReadOnly Property ActiveForm As Form
             Get
@@ -630,13 +624,18 @@ Namespace SAPbouiCOM
         Public ReadOnly Property DataTables As New DataTables
     End Class
 
-    Public Class UserDataSources
-        Friend ReadOnly List As New Dictionary(Of String, UserDataSource)
+    ''' <summary>Members kept by their unique ID.</summary>
+    Public Class Named(Of T)
+        Friend ReadOnly List As New Dictionary(Of String, T)
 
-        Public Function Item(ByVal Index As Object) As UserDataSource
-            If Not List.ContainsKey(Index.ToString) Then Throw New COMException("Item - Invalid user data source " & Index.ToString)
+        Public Function Item(ByVal Index As Object) As T
+            If Not List.ContainsKey(Index.ToString) Then Throw New COMException("Item - Invalid " & GetType(T).Name & " " & Index.ToString)
             Return List(Index.ToString)
         End Function
+    End Class
+
+    Public Class UserDataSources
+        Inherits Named(Of UserDataSource)
     End Class
 
     Public Class UserDataSource
@@ -644,12 +643,7 @@ Namespace SAPbouiCOM
     End Class
 
     Public Class DataTables
-        Friend ReadOnly List As New Dictionary(Of String, DataTable)
-
-        Public Function Item(ByVal Index As Object) As DataTable
-            If Not List.ContainsKey(Index.ToString) Then Throw New COMException("Item - Invalid data table " & Index.ToString)
-            Return List(Index.ToString)
-        End Function
+        Inherits Named(Of DataTable)
     End Class
 
     Public Class Items
@@ -671,12 +665,6 @@ Namespace SAPbouiCOM
             List.Add(item)
             Return item
         End Function
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return List.Count
-            End Get
-        End Property
     End Class
 
     ''' <summary>An item; an edit or check box bound to a user data source reads and writes it.</summary>
@@ -688,8 +676,6 @@ Namespace SAPbouiCOM
         Public Property Top As Integer
         Public Property Width As Integer = 80
         Public Property Height As Integer = 15
-        Public Property Visible As Boolean = True
-        Public Property Enabled As Boolean = True
         Public ReadOnly Property Specific As Object
         Friend Source As UserDataSource
         Friend Value As String = ""
@@ -700,7 +686,7 @@ Namespace SAPbouiCOM
             Type = pType
             Select Case pType
                 Case BoFormItemTypes.it_GRID : Specific = New Grid
-                Case BoFormItemTypes.it_CHECK_BOX : Specific = New CheckBox(Me)
+                Case BoFormItemTypes.it_CHECK_BOX : Specific = New CheckBox
                 Case BoFormItemTypes.it_BUTTON : Specific = New Button
                 Case BoFormItemTypes.it_STATIC : Specific = New StaticText
                 Case Else : Specific = New EditText(Me)
@@ -756,35 +742,12 @@ Namespace SAPbouiCOM
                 Owner.Text = value
             End Set
         End Property
-
-        Public Property Value As String
-            Get
-                Return Owner.Text
-            End Get
-            Set(ByVal value As String)
-                Owner.Text = value
-            End Set
-        End Property
     End Class
 
     Public Class CheckBox
-        Private ReadOnly Owner As Item
         Public Property Caption As String = ""
         Public Property ValOn As String = "Y"
         Public Property ValOff As String = "N"
-
-        Friend Sub New(ByVal pOwner As Item)
-            Owner = pOwner
-        End Sub
-
-        Public Property Checked As Boolean
-            Get
-                Return Owner.Text = ValOn
-            End Get
-            Set(ByVal value As Boolean)
-                Owner.Text = If(value, ValOn, ValOff)
-            End Set
-        End Property
     End Class
 #End Region
 
@@ -821,12 +784,6 @@ Namespace SAPbouiCOM
             If n Is Nothing OrElse Not Names.Contains(n) Then Throw New COMException("DataTable - Invalid column " & pColumn.ToString)
             Return n
         End Function
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return Names.Count
-            End Get
-        End Property
     End Class
 
     Public Class DataRows
@@ -920,12 +877,6 @@ Namespace SAPbouiCOM
             If found Is Nothing Then Throw New COMException("Grid - Invalid column " & Index.ToString)
             Return found
         End Function
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return List.Count
-            End Get
-        End Property
     End Class
 
     Public Class GridColumn
@@ -984,7 +935,6 @@ Namespace SAPbouiCOM
         Private ReadOnly Grid As Grid
         Private ReadOnly Column As String
         Public Property Sortable As Boolean
-        Public Property Caption As String = ""
 
         Friend Sub New(ByVal pGrid As Grid, ByVal pColumn As String)
             Grid = pGrid
