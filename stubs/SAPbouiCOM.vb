@@ -707,7 +707,7 @@ Namespace SAPbouiCOM
         ''' <summary>The "set" action: what the user types into an edit.</summary>
         Friend Sub SetText(ByVal pText As String)
             Text = pText
-            If Form.Mode = BoFormMode.fm_OK_MODE AndAlso Form.TypeEx <> "169" AndAlso Source Is Nothing Then Form.Mode = BoFormMode.fm_UPDATE_MODE
+            If Form.Mode = BoFormMode.fm_OK_MODE AndAlso Source Is Nothing Then Form.Mode = BoFormMode.fm_UPDATE_MODE
         End Sub
 
         ''' <summary>Pressing a check box flips its value between the before and after events.</summary>
