@@ -839,8 +839,8 @@ Namespace SAPbouiCOM
         Public Function GetDataTableRowIndex(ByVal RowIndex As Integer) As Integer
             Dim order As List(Of Integer) = Enumerable.Range(0, Table.Rows.Count).ToList
             If SortColumn IsNot Nothing Then
-                Dim sorted = order.OrderBy(Function(r) Table.GetValue(SortColumn, r), Comparer(Of Object).Default)
-                order = If(SortDescending, order.OrderByDescending(Function(r) Table.GetValue(SortColumn, r), Comparer(Of Object).Default), sorted).ToList
+                Dim key As Func(Of Integer, Object) = Function(r) Table.GetValue(SortColumn, r)
+                order = If(SortDescending, order.OrderByDescending(key, Comparer(Of Object).Default), order.OrderBy(key, Comparer(Of Object).Default)).ToList
             End If
             Return order(RowIndex)
         End Function
