@@ -486,7 +486,8 @@ Public Class frmErrors
 
             ' A file stays listed while its date plus NbDays reaches today's midnight: with 3 days
             ' on day 10, a file from day 7 at 09:00 is kept, one from day 6 at 23:00 is dropped.
-            If FileModifyDate.AddDays(NbDayToKeep) >= New Date(Now.Year, Now.Month, Now.Day) Then
+            ' NbDays that is not a number (Integer.MaxValue) keeps every file whatever its age.
+            If NbDayToKeep = Integer.MaxValue OrElse FileModifyDate.AddDays(NbDayToKeep) >= New Date(Now.Year, Now.Month, Now.Day) Then
 
                 oGrid.DataTable.Rows.Add(1)
 

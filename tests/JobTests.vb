@@ -138,6 +138,15 @@ Public Class JobTests
     End Sub
 
     <Fact>
+    Public Sub NbDaysThatIsNotANumberListsEveryFileWhateverItsAge()
+        Dim co As New Company
+        co.ErrorFile("Err", "old.edi", TimeSpan.FromDays(5))
+        Dim output As String() = co.Run(OpenErrors & "set IXVINOR_EDI_ERRORS tNbDays" & vbLf & "press IXVINOR_EDI_ERRORS bRefresh" & vbLf & ShowErrors)
+        Assert.Equal({"old.edi"}, Company.Rows(output).Select(Function(r) r(3)))
+        Assert.DoesNotContain(output, Function(l) l.Contains("LoadFiles"))
+    End Sub
+
+    <Fact>
     Public Sub FilterLinesBeforeAnyEventsLineAreIgnored()
         Dim co As New Company
         Dim app As String = co.FileIn("app")
