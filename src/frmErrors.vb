@@ -170,18 +170,28 @@ Public Class frmErrors
 
                                 If Not oRs.EoF Then
 
-                                    If oGrid.DataTable.GetValue("Statut", j) = "O" Then
+                                    ' A file that can't be moved (one of that name is already in the target
+                                    ' folder) is reported and stays listed; the other rows are still moved.
+                                    Try
 
-                                        ' Open errors sit in the Err folder, anything else in
-                                        ' Aborded, so retrying an abandoned file moves it back out
-                                        ' of Aborded.
-                                        File.Move((oRs.Fields.Item(0).Value.ToString() & "\Err\") + oGrid.DataTable.GetValue("FileName", j), (oRs.Fields.Item(0).Value.ToString() & oSourceFolder) + oGrid.DataTable.GetValue("FileName", j))
+                                        If oGrid.DataTable.GetValue("Statut", j) = "O" Then
 
-                                    Else
+                                            ' Open errors sit in the Err folder, anything else in
+                                            ' Aborded, so retrying an abandoned file moves it back out
+                                            ' of Aborded.
+                                            File.Move((oRs.Fields.Item(0).Value.ToString() & "\Err\") + oGrid.DataTable.GetValue("FileName", j), (oRs.Fields.Item(0).Value.ToString() & oSourceFolder) + oGrid.DataTable.GetValue("FileName", j))
 
-                                        File.Move((oRs.Fields.Item(0).Value.ToString() & "\Aborded\") + oGrid.DataTable.GetValue("FileName", j), (oRs.Fields.Item(0).Value.ToString() & oSourceFolder) + oGrid.DataTable.GetValue("FileName", j))
+                                        Else
 
-                                    End If
+                                            File.Move((oRs.Fields.Item(0).Value.ToString() & "\Aborded\") + oGrid.DataTable.GetValue("FileName", j), (oRs.Fields.Item(0).Value.ToString() & oSourceFolder) + oGrid.DataTable.GetValue("FileName", j))
+
+                                        End If
+
+                                    Catch ex As Exception
+
+                                        SBOTools.SetStatusBarMessage("B1-EDI : frmErrors.ItemEvent : " & ex.Message, (SAPbouiCOM.BoMessageTime.bmt_Long), True)
+
+                                    End Try
 
                                 End If
 

@@ -60,8 +60,8 @@ Public Class frmMessageBulle
             Dim Hrg As Long
             'Mise en place de contours arrondis
             Hrg = Objets.GDI32Wrappers.CreateRoundRectRgn(0, 0, Me.Width, Me.Height, 25, 25)
-            Call Objets.User32Wrappers.SetWindowRgn(Me.Handle, Hrg, True)
-            Call Objets.GDI32Wrappers.DeleteObject(Hrg)
+            ' Once set, the region belongs to the window, so it is deleted only when it was not set.
+            If Objets.User32Wrappers.SetWindowRgn(Me.Handle, Hrg, True) = 0 Then Call Objets.GDI32Wrappers.DeleteObject(Hrg)
 
             Timer1.Enabled = True
             AlreadyLoaded = True

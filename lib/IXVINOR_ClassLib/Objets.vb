@@ -55,11 +55,13 @@ Public Class Objets
             Return True
         End Function
 
-        ''' <summary>Clips the window to a region made by GDI32Wrappers.</summary>
+        ''' <summary>Clips the window to a region made by GDI32Wrappers, which the window then owns.</summary>
         Public Shared Function SetWindowRgn(ByVal hWnd As IntPtr, ByVal hRgn As Long, ByVal bRedraw As Boolean) As Integer
             Dim window As Control = Control.FromHandle(hWnd)
             If window Is Nothing OrElse Not GDI32Wrappers.Regions.ContainsKey(hRgn) Then Return 0
-            window.Region = GDI32Wrappers.Regions(hRgn).Clone
+            ' As in Windows, the window takes the region over: its handle is no longer valid.
+            window.Region = GDI32Wrappers.Regions(hRgn)
+            GDI32Wrappers.Regions.Remove(hRgn)
             If bRedraw Then window.Invalidate()
             Return 1
         End Function
