@@ -25,13 +25,10 @@ Public Class frmErrors
         Dim oXMLdoc As New System.Xml.XmlDocument()
         Dim oForm As SAPbouiCOM.Form
         Dim oGrid As SAPbouiCOM.Grid
-        Dim oRs As SAPbobsCOM.Recordset
 
         Try
 
             If Not SBOTools.FormExists(FormUID) Then
-
-                oRs = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
 
                 oXMLdoc = SBOTools.LoadAndCleanSRF(My.Application.Info.DirectoryPath & "\frmErrors.srf")
 
@@ -271,7 +268,6 @@ Public Class frmErrors
         Dim oColImportId As SAPbouiCOM.ComboBoxColumn
         Dim oRs As SAPbobsCOM.Recordset
         Dim oGrid As SAPbouiCOM.Grid
-        Dim i As Integer
 
         Dim HashImportsErrOpen As Hashtable
         Dim HashImportsErrClose As Hashtable
@@ -415,8 +411,6 @@ Public Class frmErrors
                     SBOTools.StatusBarSetText("B1-EDI : Attention , les répertoires de l'import " & oRs.Fields.Item(1).Value.ToString() & " ne sont pas accessibles", SAPbouiCOM.BoMessageTime.bmt_Short, SAPbouiCOM.BoStatusBarMessageType.smt_Warning)
 
                 End Try
-
-                i = -1
 
                 ' Open errors are added before abandoned ones.
                 ScanFiles(HashImportsErrOpen, HashImportsDesc, oRs.Fields.Item(0).Value.ToString(), True)

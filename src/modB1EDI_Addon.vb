@@ -49,7 +49,7 @@ Module modB1EDI_Addon
             ' position. With a 1920 px work area and a 400 px splash, Left is 560 and the target
             ' is 760.
             fSplash.Left = (Screen.PrimaryScreen.WorkingArea.Width - fSplash.Width) / 2 - 200
-            fSplash.BackGround_Move((Screen.PrimaryScreen.WorkingArea.Width - fSplash.Width) / 2, Screen.PrimaryScreen.WorkingArea.Height - fSplash.Height - H, 3)
+            fSplash.BackGround_Move((Screen.PrimaryScreen.WorkingArea.Width - fSplash.Width) / 2, Screen.PrimaryScreen.WorkingArea.Height - fSplash.Height - H, frmMessageBulle.DefaultSpeed)
             fSplash.GoUp()
             fSplash.Show()
             Dim i As Integer
@@ -75,9 +75,8 @@ Module modB1EDI_Addon
                     Else
                         strErrConnect &= SBOcomp.GetLastErrorDescription & vbCrLf & "(serveur=" & SBOcomp.Server & ", authwin=" & SBOcomp.UseTrusted.ToString & ", login=" & SBOcomp.DbUserName & ", login sbo=" & SBOcomp.UserName & ")"
                     End If
-                    ' Style 16 is a critical icon. The add-on ends because nothing can run without
-                    ' both connections.
-                    MsgBox(strErrConnect, 16)
+                    ' The add-on ends because nothing can run without both connections.
+                    MsgBox(strErrConnect, MsgBoxStyle.Critical)
                     End
                 End If
             Else
@@ -89,7 +88,7 @@ Module modB1EDI_Addon
                     Else
                         strErrConnect &= SBOcomp.GetLastErrorDescription & vbCrLf & "(serveur=" & SBOcomp.Server & ", authwin=" & SBOcomp.UseTrusted.ToString & ", login=" & SBOcomp.DbUserName & ", login sbo=" & SBOcomp.UserName & ")"
                     End If
-                    MsgBox(strErrConnect, 16)
+                    MsgBox(strErrConnect, MsgBoxStyle.Critical)
                     End
                 End If
             End If
@@ -129,7 +128,6 @@ Module modB1EDI_Addon
                     oRecordSet.DoQuery(strSQL)
                     If Not oRecordSet.EoF Then
                         While Not oRecordSet.EoF
-                            Dim toto As String = oRecordSet.Fields.Item(0).Value
                             oRecordSet.MoveNext()
                         End While
 
@@ -162,7 +160,7 @@ Module modB1EDI_Addon
             frmStart.TimerWatchDog.Enabled = True
 
             fSplash.SetInfos("B1-EDI initialisé.")
-            fSplash.BackGround_Move(Screen.PrimaryScreen.WorkingArea.Width + 5, Screen.PrimaryScreen.WorkingArea.Height - fSplash.Height - H, 3)
+            fSplash.BackGround_Move(Screen.PrimaryScreen.WorkingArea.Width + 5, Screen.PrimaryScreen.WorkingArea.Height - fSplash.Height - H, frmMessageBulle.DefaultSpeed)
             fSplash.GoAway()
 
             ' Filters are applied after the menus. A missing or malformed FORMEVENTS.txt ends the
@@ -444,7 +442,6 @@ Module modB1EDI_Addon
                             Exit For
                         End If
                         If ShowTreatment Then
-                            Dim docform As SAPbouiCOM.Form = SBOapp.Forms.Item(pformuid)
                             Dim items As SAPbouiCOM.Items = SBOforms.Item(pformuid).Items
                             Dim b1item As SAPbouiCOM.Item
                             Try
@@ -642,11 +639,7 @@ Module modB1EDI_Addon
                 frmErrors.ItemEvent(pFormUID, pEvent, pBubbleEvent)
             End If
 
-            Dim typeFileStr As String
-
-            If pEvent.BeforeAction Then
-                typeFileStr = pEvent.FormTypeEx
-            Else
+            If Not pEvent.BeforeAction Then
                 Select Case pEvent.EventType
                     ' After a form loads or resizes, the export button is placed again. Pressing
                     ' the button opens the EDI tools.
