@@ -91,7 +91,7 @@ Public Class frmErrors
     Public Shared Sub ItemEvent(ByVal pFormUID As String, ByRef pEvent As SAPbouiCOM.ItemEvent, ByRef pBubbleEvent As Boolean)
 
         Dim oForm As SAPbouiCOM.Form
-        Dim oSourceFolder As String
+        Dim oTargetFolder As String
         Dim oRs As SAPbobsCOM.Recordset
         Dim oGrid As SAPbouiCOM.Grid
 
@@ -139,13 +139,12 @@ Public Class frmErrors
 
                         If pEvent.ItemUID = "bRestart" OrElse pEvent.ItemUID = "bAbord" Then
 
-                            ' This is the target folder of the move: ForRetry for a retry, Aborded
-                            ' for an abandon.
-                            oSourceFolder = "\ForRetry\"
+                            ' ForRetry for a retry, Aborded for an abandon.
+                            oTargetFolder = "\ForRetry\"
 
                             If pEvent.ItemUID = "bAbord" Then
 
-                                oSourceFolder = "\Aborded\"
+                                oTargetFolder = "\Aborded\"
 
                             End If
 
@@ -176,11 +175,11 @@ Public Class frmErrors
                                             ' Open errors sit in the Err folder, anything else in
                                             ' Aborded, so retrying an abandoned file moves it back out
                                             ' of Aborded.
-                                            File.Move((oRs.Fields.Item(0).Value.ToString() & "\Err\") + oGrid.DataTable.GetValue("FileName", j), (oRs.Fields.Item(0).Value.ToString() & oSourceFolder) + oGrid.DataTable.GetValue("FileName", j))
+                                            File.Move((oRs.Fields.Item(0).Value.ToString() & "\Err\") + oGrid.DataTable.GetValue("FileName", j), (oRs.Fields.Item(0).Value.ToString() & oTargetFolder) + oGrid.DataTable.GetValue("FileName", j))
 
                                         Else
 
-                                            File.Move((oRs.Fields.Item(0).Value.ToString() & "\Aborded\") + oGrid.DataTable.GetValue("FileName", j), (oRs.Fields.Item(0).Value.ToString() & oSourceFolder) + oGrid.DataTable.GetValue("FileName", j))
+                                            File.Move((oRs.Fields.Item(0).Value.ToString() & "\Aborded\") + oGrid.DataTable.GetValue("FileName", j), (oRs.Fields.Item(0).Value.ToString() & oTargetFolder) + oGrid.DataTable.GetValue("FileName", j))
 
                                         End If
 

@@ -30,7 +30,7 @@ Module modB1EDI_Addon
     ''' <summary>
     ''' Gap in pixels kept between the splash and the bottom of the working area.
     ''' </summary>
-    Public Const H As Integer = 30
+    Public Const SplashBottomGap As Integer = 30
     Public fSplash As frmMessageBulle
     Public SBOTools As New SBOTools
     Public ListParDefaut As New ArrayList
@@ -44,12 +44,12 @@ Module modB1EDI_Addon
             fSplash.OpaciteNominale = 128
             fSplash.SetOpacite(0)
             fSplash.SetInfos("Initialisation de B1-EDI..." & vbCrLf & "Préparation de la connexion...")
-            fSplash.Top = Screen.PrimaryScreen.WorkingArea.Height - fSplash.Height - H
+            fSplash.Top = Screen.PrimaryScreen.WorkingArea.Height - fSplash.Height - SplashBottomGap
             ' The splash starts 200 px left of centre, and BackGround_Move is given the centred
             ' position. With a 1920 px work area and a 400 px splash, Left is 560 and the target
             ' is 760.
             fSplash.Left = (Screen.PrimaryScreen.WorkingArea.Width - fSplash.Width) / 2 - 200
-            fSplash.BackGround_Move((Screen.PrimaryScreen.WorkingArea.Width - fSplash.Width) / 2, Screen.PrimaryScreen.WorkingArea.Height - fSplash.Height - H, frmMessageBulle.DefaultSpeed)
+            fSplash.BackGround_Move((Screen.PrimaryScreen.WorkingArea.Width - fSplash.Width) / 2, Screen.PrimaryScreen.WorkingArea.Height - fSplash.Height - SplashBottomGap, frmMessageBulle.DefaultSpeed)
             fSplash.GoUp()
             fSplash.Show()
             Dim i As Integer
@@ -160,7 +160,7 @@ Module modB1EDI_Addon
             frmStart.TimerWatchDog.Enabled = True
 
             fSplash.SetInfos("B1-EDI initialisé.")
-            fSplash.BackGround_Move(Screen.PrimaryScreen.WorkingArea.Width + 5, Screen.PrimaryScreen.WorkingArea.Height - fSplash.Height - H, frmMessageBulle.DefaultSpeed)
+            fSplash.BackGround_Move(Screen.PrimaryScreen.WorkingArea.Width + 5, Screen.PrimaryScreen.WorkingArea.Height - fSplash.Height - SplashBottomGap, frmMessageBulle.DefaultSpeed)
             fSplash.GoAway()
 
             ' Filters are applied after the menus. A missing or malformed FORMEVENTS.txt ends the
