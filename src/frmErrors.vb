@@ -22,7 +22,7 @@ Public Class frmErrors
     ''' </summary>
     Public Shared Sub Show(Optional ByVal modeTimer As Boolean = False)
 
-        Dim oXMLdoc As New System.Xml.XmlDocument()
+        Dim oXMLdoc As System.Xml.XmlDocument
         Dim oForm As SAPbouiCOM.Form
         Dim oGrid As SAPbouiCOM.Grid
 
@@ -47,10 +47,10 @@ Public Class frmErrors
 
             ' Defaults: no auto refresh, every 15 minutes, only open errors, files of the last 3
             ' days. AllErrors must be set before LoadFiles, which reads it.
-            oForm.DataSources.UserDataSources.Item("AutoRefr").ValueEx = LocalGetSetting("B1-EDI", "FrmErr", "AutoRefr", "N").ToString()
-            oForm.DataSources.UserDataSources.Item("Interval").ValueEx = LocalGetSetting("B1-EDI", "FrmErr", "Interval", 15).ToString()
-            oForm.DataSources.UserDataSources.Item("AllErrors").ValueEx = LocalGetSetting("B1-EDI", "FrmErr", "AllErrors", "N").ToString()
-            oForm.DataSources.UserDataSources.Item("NbDays").ValueEx = CStr(LocalGetSetting("B1-EDI", "FrmErr", "NbDays", 3))
+            oForm.DataSources.UserDataSources.Item("AutoRefr").ValueEx = LocalGetSetting("B1-EDI", "FrmErr", "AutoRefr", "N")
+            oForm.DataSources.UserDataSources.Item("Interval").ValueEx = LocalGetSetting("B1-EDI", "FrmErr", "Interval", 15)
+            oForm.DataSources.UserDataSources.Item("AllErrors").ValueEx = LocalGetSetting("B1-EDI", "FrmErr", "AllErrors", "N")
+            oForm.DataSources.UserDataSources.Item("NbDays").ValueEx = LocalGetSetting("B1-EDI", "FrmErr", "NbDays", 3)
 
             LoadFiles()
 
@@ -203,7 +203,7 @@ Public Class frmErrors
 
                         If pEvent.ItemUID = "ZeErrors" AndAlso pEvent.Row > -1 AndAlso pEvent.ColUID <> "RowHeaders" Then
 
-                            SBOTools.SelectGridRow(CType(oForm.Items.Item("ZeErrors").Specific, SAPbouiCOM.Grid), pEvent)
+                            SBOTools.SelectGridRow(oForm.Items.Item("ZeErrors").Specific, pEvent)
 
                         End If
 
@@ -546,7 +546,7 @@ Public Class frmErrors
 
         Try
 
-            Dim Interval As Integer = CInt(LocalGetSetting("B1-EDI", "FrmErr", "Interval", 15).ToString())
+            Dim Interval As Integer = CInt(LocalGetSetting("B1-EDI", "FrmErr", "Interval", 15))
 
             ' Nothing happens while the active form is modal; any manual reload also restarts the
             ' interval.
