@@ -16,7 +16,7 @@ Public Class InProcessTests
     End Sub
 
     <Fact>
-    Public Sub J13_WatchdogShowsTheConnectedCompany()
+    Public Sub WatchdogShowsTheConnectedCompany()
         Dim co As New Company
         Environment.SetEnvironmentVariable("SBO_COMPANY_DB", co.DbFile)
         Assert.True(IXVINOR_SBOClass.SBOTools.Connect("0030002C", False, False))

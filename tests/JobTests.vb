@@ -10,7 +10,7 @@ Public Class JobTests
     Private Const ShowErrors As String = "show IXVINOR_EDI_ERRORS" & vbLf
 
     <Fact>
-    Public Sub J01_StartInstallsTheToolTablesAsManagerAndSaysItIsReady()
+    Public Sub StartInstallsTheToolTablesAsManagerAndSaysItIsReady()
         Dim co As New Company
         Dim output As String() = co.Run("")
         Company.HasLine(output, "[status] B1-EDI initialisé")
@@ -20,7 +20,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub J01_StartWarnsWhenTheImportDatabaseCannotBeQueriedAndGoesOn()
+    Public Sub StartWarnsWhenTheImportDatabaseCannotBeQueriedAndGoesOn()
         Dim co As New Company
         co.Execute("CREATE TABLE Autre (Id INTEGER)", co.FileIn("SBO_TEST_B1EDIImport.db"))
         Dim output As String() = co.Run("")
@@ -30,7 +30,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub J02_ErrorsScreenListsRecentOpenErrorsNewestFirstWithTheirDescription()
+    Public Sub ErrorsScreenListsRecentOpenErrorsNewestFirstWithTheirDescription()
         Dim co As New Company
         co.ErrorFile("Err", "none.edi", TimeSpan.FromHours(1))
         co.ErrorFile("Err", "bad.edi", TimeSpan.FromHours(2), "<ExceptionSBO><Message>coupé")
@@ -47,7 +47,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub J03_AbandonThenRetryMovesTheSelectedFiles()
+    Public Sub AbandonThenRetryMovesTheSelectedFiles()
         Dim co As New Company
         co.ErrorFile("Err", "new.edi", TimeSpan.FromHours(1))
         co.ErrorFile("Err", "old.edi", TimeSpan.FromHours(2))
@@ -64,7 +64,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub J04_DoubleClickOpensTheRowsFileWhereItLies()
+    Public Sub DoubleClickOpensTheRowsFileWhereItLies()
         Dim co As New Company
         co.ErrorFile("Err", "a.edi", TimeSpan.FromHours(1))
         Dim output As String() = co.Run(OpenErrors & "dblclick IXVINOR_EDI_ERRORS ZeErrors 0" & vbLf)
@@ -73,7 +73,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub J05_OptionsAndPositionAreKeptForTheNextDisplay()
+    Public Sub OptionsAndPositionAreKeptForTheNextDisplay()
         Dim co As New Company
         Dim output As String() = co.Run(OpenErrors & "set IXVINOR_EDI_ERRORS tNbDays 7" & vbLf & "press IXVINOR_EDI_ERRORS bRefresh" & vbLf &
             "move IXVINOR_EDI_ERRORS 10 20" & vbLf & "close IXVINOR_EDI_ERRORS" & vbLf & OpenErrors & ShowErrors)
@@ -82,7 +82,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub J06_AutoRefreshReopensTheScreenWhileErrorsRemain()
+    Public Sub AutoRefreshReopensTheScreenWhileErrorsRemain()
         Dim co As New Company
         co.ErrorFile("Err", "a.edi", TimeSpan.FromHours(1))
         Dim output As String() = co.Run(OpenErrors & "press IXVINOR_EDI_ERRORS chAutoRef" & vbLf & "set IXVINOR_EDI_ERRORS tRefrInter 0" & vbLf &
@@ -92,7 +92,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub J07_InstallationAddsTheMissingParameterFields()
+    Public Sub InstallationAddsTheMissingParameterFields()
         Dim co As New Company("CREATE TABLE ""@IXVINOR_EDI_PARAMS"" (""Code"" TEXT PRIMARY KEY, ""Name"" TEXT, ""U_Type"" TEXT, ""U_FileType"" TEXT, ""U_Objtype"" TEXT, ""U_ErrDir"" TEXT)")
         Dim output As String() = co.Run("answer 1" & vbLf & "menu IXVINOR_B_EDIINS" & vbLf)
         Company.HasLine(output, "[message] Voulez-vous effectuer les installations dédiées à B1-EDI ? ")
@@ -100,7 +100,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub J08_AddIsRefusedWhenTheExportFolderIsMissing()
+    Public Sub AddIsRefusedWhenTheExportFolderIsMissing()
         Dim co As New Company
         Dim output As String() = co.Run("open 133 F1" & vbLf & "add F1 13 5" & vbLf)
         Company.HasLine(output, "[message] Contrôle EDI : le répertoire d'export """ & co.FileIn("export") & """ n'existe pas.")
@@ -109,7 +109,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub J09_AddedDocumentIsExportedAndReported()
+    Public Sub AddedDocumentIsExportedAndReported()
         Dim co As New Company
         Directory.CreateDirectory(co.FileIn("export"))
         Dim output As String() = co.Run("open 133 F1" & vbLf & "add F1 13 5" & vbLf)
@@ -118,7 +118,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub J10_EDIButtonExportsASavedDocumentAndRefusesAnUnsavedOne()
+    Public Sub EDIButtonExportsASavedDocumentAndRefusesAnUnsavedOne()
         Dim co As New Company
         Directory.CreateDirectory(co.FileIn("export"))
         Dim output As String() = co.Run("open 139 ORDER" & vbLf & "show ORDER" & vbLf & "open 133 F1" & vbLf & "press F1 IXVINOR_EDI" & vbLf &
@@ -131,7 +131,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub J12_ClientShutdownEndsTheAddOn()
+    Public Sub ClientShutdownEndsTheAddOn()
         Dim co As New Company
         co.Run("quit" & vbLf)
         Assert.Equal(0, co.ExitCode)
