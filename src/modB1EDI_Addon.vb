@@ -574,18 +574,15 @@ Module modB1EDI_Addon
                     For Each typeFile As clsFileFormatType In clsFormatTypeDefinition.FileTypes
                         If typeFile.FormatID = oRecordSet.Fields.Item("U_FileType").Value.ToString Then
                             If typeFile.menuEvents(pEvent, BubbleEvent, SBOapp, SBOcomp) Then
-                                If System.Runtime.InteropServices.Marshal.IsComObject(oRecordSet) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oRecordSet)
                                 Exit Sub
                             End If
                         End If
                     Next
                     oRecordSet.MoveNext()
                 End While
+            Finally
                 ' The recordset is released on every path: handled above, normal and error.
                 If System.Runtime.InteropServices.Marshal.IsComObject(oRecordSet) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oRecordSet)
-            Catch exp As Exception
-                If System.Runtime.InteropServices.Marshal.IsComObject(oRecordSet) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oRecordSet)
-                Throw exp
             End Try
             If pEvent.BeforeAction = False Then
                 If pEvent.MenuUID = "IXVINOR_B_EDIINS" Then
