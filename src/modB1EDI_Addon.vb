@@ -127,10 +127,6 @@ Module modB1EDI_Addon
                     oRecordSet = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
                     oRecordSet.DoQuery(strSQL)
                     If Not oRecordSet.EoF Then
-                        While Not oRecordSet.EoF
-                            oRecordSet.MoveNext()
-                        End While
-
                         'test connexion requete :
                         Try
                             ' On SQL Server this is a three-part name, db..table. For HANA the
